@@ -197,7 +197,7 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
   ''' <summary>
   ''' This shadows the base property so that callers get the typed module.
   ''' </summary>
-  Public Shared Shadows ReadOnly Property CurrentInstance() As Excel_Ignite.XLLModule
+  Public Shared Shadows ReadOnly Property CurrentInstance() As Global.Excel_Ignite.XLLModule
     Get
       Return CType(AddinExpress.MSO.ADXXLLModule.CurrentInstance, XLLModule)
     End Get
@@ -213,7 +213,7 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
   ''' </summary>
   Friend Class XLLContainer
 
-    Friend Shared ReadOnly Property _Module() As Excel_Ignite.XLLModule
+    Friend Shared ReadOnly Property _Module() As Global.Excel_Ignite.XLLModule
       Get
         Return CType(AddinExpress.MSO.ADXXLLModule.CurrentInstance, XLLModule)
       End Get
@@ -301,7 +301,7 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
         Dim configFile As String = System.AppDomain.CurrentDomain.BaseDirectory & "configs\" & source & ".xml"
         ' A source that resolves outside configs opens nothing and still returns "".
         If IsInsideFolder(System.AppDomain.CurrentDomain.BaseDirectory & "configs", configFile) Then
-          Process.Start("notepad.exe", Chr(34) + configFile)
+          Process.Start("notepad.exe", Chr(34) + configFile + Chr(34))
         End If
       End If
       Return ""

@@ -332,3 +332,39 @@ Public Class igniteFuncStatus
     End Property
     
 End Class
+''' <summary>
+''' One output of a function: its name, and the path to the value in the reply. Both are "" when
+''' omitted.
+''' </summary>
+<System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.0.30319.17929"),  _
+ System.SerializableAttribute(),  _
+ System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.ComponentModel.DesignerCategoryAttribute("code"),  _
+ System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=true)>  _
+Public Class igniteFuncOutput
+    
+    Private nameField As String = ""
+    
+    Private pathField As String = ""
+    
+    <System.Xml.Serialization.XmlAttributeAttribute()> _
+    Public Property name() As String
+        Get
+            Return Me.nameField
+        End Get
+        Set
+            Me.nameField = value
+        End Set
+    End Property
+    
+    <System.Xml.Serialization.XmlAttributeAttribute()> _
+    Public Property path() As String
+        Get
+            Return Me.pathField
+        End Get
+        Set
+            Me.pathField = value
+        End Set
+    End Property
+    
+End Class
