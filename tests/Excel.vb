@@ -8,10 +8,16 @@ Imports Xunit
 
 ''' <summary>
 ''' Calls the add-in as Excel does: each call runs the Excel stand-in, with the add-in beside it in
-''' the tests' output folder, under the environment that the README's start command sets.
+''' the tests' output folder, under the environment that the README's start command sets. The web
+''' API and the stand-in server, whose repo is the tests' configs folder, start before the first.
 ''' </summary>
 Public Module Excel
     Public ReadOnly Folder As String = Path.GetFullPath(AppDomain.CurrentDomain.BaseDirectory)
+
+    Sub New()
+        WebApi.Start()
+        Call New Server(8931, Path.Combine(Folder, "../../../configs")).Start()
+    End Sub
 
     Public Function Cell(ParamArray args As String()) As String
         Dim info As New ProcessStartInfo("mono", "ExcelHost.exe " & String.Join(" ", args.Select(Function(a) """" & a & """")))

@@ -4,10 +4,6 @@ Imports Xunit
 ''' <summary>The add-in's functions on a plain web API, through the host as Excel calls them.</summary>
 Public Class IgniteTests
 
-    Shared Sub New()
-        WebApi.Start()
-    End Sub
-
     Private Shared Function Requested(ByVal mark As String) As Boolean
         SyncLock WebApi.Requests
             Return WebApi.Requests.Any(Function(r) r.Contains(mark))
