@@ -161,8 +161,8 @@ Module amazon
             request("Service") = "AWSECommerceService"
             request("Version") = "2009-03-31"
             request("Operation") = "ItemSearch"
-            request("Keywords") = Uri.EscapeDataString(keyword)
-            request("SearchIndex") = Uri.EscapeDataString(index)
+            request("Keywords") = keyword
+            request("SearchIndex") = index
             request("ResponseGroup") = "ItemAttributes"
             request("AssociateTag") = amzassotag
             request("ItemPage") = 1
@@ -198,9 +198,9 @@ Module amazon
             request("Service") = "AWSECommerceService"
             request("Version") = "2009-03-31"
             request("Operation") = "ItemLookup"
-            request("SearchIndex") = Uri.EscapeDataString(index)
-            request("ItemId") = Uri.EscapeDataString(ItemId)
-            request("IdType") = Uri.EscapeDataString(IdType)
+            request("SearchIndex") = index
+            request("ItemId") = ItemId
+            request("IdType") = IdType
             request("ResponseGroup") = "ItemAttributes"
             request("AssociateTag") = amzassotag
             request("ItemPage") = 1

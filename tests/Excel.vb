@@ -25,6 +25,7 @@ Public Module Excel
         info.RedirectStandardOutput = True
         info.WorkingDirectory = Folder
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.EnvironmentVariables("http_proxy") = "http://127.0.0.1:8931/"
         info.EnvironmentVariables("PATH") = Path.GetFullPath(Path.Combine(Folder, "../../../../stubs/Windows")) & ":" & info.EnvironmentVariables("PATH")
         Using p As Process = Process.Start(info)
             Dim value As String = p.StandardOutput.ReadToEnd()

@@ -1,5 +1,6 @@
 ' Stand-in web server for what the add-in reaches on the web and can't be had here: the
-' function-sources repo (GET /repo/<name> answers <name>.xml from a folder). It listens on
+' function-sources repo (GET /repo/<name> answers <name>.xml from a folder) and Amazon's Product
+' Advertising API (Amazon.vb), which the add-in reaches through it as a proxy. It listens on
 ' 127.0.0.1 only. It reads HTTP/1.1 itself, because requests that reach it as a proxy name another
 ' host in their request line, which HttpListener refuses.
 '   Server <port> <folder of the repo's source configs>
@@ -50,6 +51,7 @@ Public Class Server
             Dim file As String = IO.Path.Combine(repoFolder, path.Substring(6) & ".xml")
             If IO.File.Exists(file) Then Return New Reply("200 OK", "text/xml", IO.File.ReadAllText(file))
         End If
+        If path = "/onca/xml" Then Return Amazon.Answer(request)
         Return New Reply("404 Not Found", "text/plain", "Not found: " & path)
     End Function
 End Class
@@ -88,6 +90,16 @@ Public Class Request
         End While
         Body = Encoding.UTF8.GetString(bytes)
     End Sub
+
+    ''' <summary>The fields of a query or of a form body, unescaped.</summary>
+    Public Shared Function Fields(ByVal text As String) As Dictionary(Of String, String)
+        Dim result As New Dictionary(Of String, String)
+        For Each pair As String In text.TrimStart("?"c).Split("&"c)
+            Dim parts As String() = pair.Split(New Char() {"="c}, 2)
+            If parts(0) <> "" Then result(Uri.UnescapeDataString(parts(0))) = Uri.UnescapeDataString(If(parts.Length > 1, parts(1), ""))
+        Next
+        Return result
+    End Function
 
     Private Shared Function ReadLine(ByVal stream As Stream) As String
         Dim line As New StringBuilder
