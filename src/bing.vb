@@ -13,7 +13,6 @@ Module bing
     Private Const cSecret As String = "YOUR_CLIENT_SECRET" 'Application Service Principal Secret Key
 
 
-    Private Const strTranslatorAccessURI As String = "https://datamarket.accesscontrol.windows.net/v2/OAuth2-13"
 
 
     ''' <summary>
@@ -96,7 +95,7 @@ Module bing
             ' the form fields.
             Dim args As String = String.Format("grant_type=client_credentials&client_id={0}&client_secret={1}&scope=http://api.microsofttranslator.com", System.Uri.EscapeDataString(bingID), System.Uri.EscapeDataString(bingSecret))
 
-            Dim webRequest As WebRequest = WebRequest.Create(strTranslatorAccessURI)
+            Dim webRequest As WebRequest = WebRequest.Create(My.Settings.translatorAccessURI)
 
             webRequest.ContentType = "application/x-www-form-urlencoded"
             webRequest.Method = "POST"
@@ -150,7 +149,7 @@ Module bing
         Try
             ' Each query value is escaped separately, so spaces and & in the text stay inside the
             ' text parameter.
-            Dim url As String = String.Format("https://api.microsofttranslator.com/v2/Http.svc/Translate?text={0}&from={1}&to={2}", System.Uri.EscapeDataString(text),
+            Dim url As String = String.Format(My.Settings.translatorURI & "Translate?text={0}&from={1}&to={2}", System.Uri.EscapeDataString(text),
                                               System.Uri.EscapeDataString(fromLang), System.Uri.EscapeDataString(tolang))
             Dim translationWebRequest As WebRequest = WebRequest.Create(url)
             translationWebRequest.Headers.Add("Authorization", headervalue)
@@ -182,7 +181,7 @@ Module bing
         Try
 
 
-            Dim uri As String = "https://api.microsofttranslator.com/v2/Http.svc/TranslateArray"
+            Dim uri As String = My.Settings.translatorURI & "TranslateArray"
             ' Only one string element is placed under Texts, so each call sends a single text.
             Dim body As String = "<TranslateArrayRequest><AppId /><From>{0}</From><Options> <Category xmlns='http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2' /><ContentType xmlns='http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2'>{1}</ContentType><ReservedFlags xmlns='http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2' /><State xmlns='http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2' /><Uri xmlns='http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2' /><User xmlns='http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2' /></Options><Texts><string xmlns='http://schemas.microsoft.com/2003/10/Serialization/Arrays'>{2}</string></Texts><To>{3}</To></TranslateArrayRequest>"
             ' SecurityElement.Escape turns &, <, >, quotes and apostrophes into entities, so the
@@ -231,7 +230,7 @@ Module bing
     Function bingDetect(ByVal headervalue As String, ByVal text As String) As String
 
         Try
-            Dim url As String = String.Format("https://api.microsofttranslator.com/v2/Http.svc/Detect?text={0}", System.Uri.EscapeDataString(text))
+            Dim url As String = String.Format(My.Settings.translatorURI & "Detect?text={0}", System.Uri.EscapeDataString(text))
             Dim translationWebRequest As WebRequest = WebRequest.Create(url)
             translationWebRequest.Headers.Add("Authorization", headervalue)
             Dim response As WebResponse = Nothing

@@ -52,6 +52,24 @@ Namespace My
                 Return CType(Me("repo"),String)
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://datamarket.accesscontrol.windows.net/v2/OAuth2-13")>  _
+        Public ReadOnly Property translatorAccessURI() As String
+            Get
+                Return CType(Me("translatorAccessURI"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://api.microsofttranslator.com/v2/Http.svc/")>  _
+        Public ReadOnly Property translatorURI() As String
+            Get
+                Return CType(Me("translatorURI"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -1,8 +1,9 @@
 ' Stand-in web server for what the add-in reaches on the web and can't be had here: the
-' function-sources repo (GET /repo/<name> answers <name>.xml from a folder) and Amazon's Product
-' Advertising API (Amazon.vb), which the add-in reaches through it as a proxy. It listens on
-' 127.0.0.1 only. It reads HTTP/1.1 itself, because requests that reach it as a proxy name another
-' host in their request line, which HttpListener refuses.
+' function-sources repo (GET /repo/<name> answers <name>.xml from a folder), Amazon's Product
+' Advertising API (Amazon.vb), which the add-in reaches through it as a proxy, and the Bing
+' translator with its token service (Bing.vb). It listens on 127.0.0.1 only. It reads HTTP/1.1
+' itself, because requests that reach it as a proxy name another host in their request line,
+' which HttpListener refuses.
 '   Server <port> <folder of the repo's source configs>
 Imports System.IO
 Imports System.Net
@@ -52,6 +53,8 @@ Public Class Server
             If IO.File.Exists(file) Then Return New Reply("200 OK", "text/xml", IO.File.ReadAllText(file))
         End If
         If path = "/onca/xml" Then Return Amazon.Answer(request)
+        If path = "/v2/OAuth2-13" Then Return Bing.Token(request)
+        If path.StartsWith("/v2/Http.svc/") Then Return Bing.Answer(request)
         Return New Reply("404 Not Found", "text/plain", "Not found: " & path)
     End Function
 End Class
