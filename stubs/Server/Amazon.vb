@@ -12,7 +12,7 @@ Public Module Amazon
     Public Function Answer(ByVal request As Request) As Reply
         Dim query As Dictionary(Of String, String) = Request.Fields(request.Url.Query)
         Dim operation As String = Field(query, "Operation")
-        Dim keys As Dictionary(Of String, String) = File.ReadAllLines(DataFile("keys.txt")).Where(Function(l) Not l.StartsWith("#")).Select(Function(l) l.Split(" "c)).ToDictionary(Function(k) k(0), Function(k) k(1))
+        Dim keys As Dictionary(Of String, String) = File.ReadAllLines(Server.DataFile("keys.txt")).Where(Function(l) Not l.StartsWith("#")).Select(Function(l) l.Split(" "c)).ToDictionary(Function(k) k(0), Function(k) k(1))
         Dim secret As String = Nothing
         If Not keys.TryGetValue(Field(query, "AWSAccessKeyId"), secret) Then
             Return Fault(operation, "InvalidClientTokenId", "The AWS Access Key Id you provided does not exist in our records.")
@@ -25,7 +25,7 @@ Public Module Amazon
             Return Fault(operation, "SignatureDoesNotMatch", "The request signature we calculated does not match the signature you provided. Check your AWS Secret Access Key and signing method.")
         End If
 
-        Dim catalogue As IEnumerable(Of XElement) = XElement.Load(DataFile("catalogue.xml")).Elements(ns + "Item")
+        Dim catalogue As IEnumerable(Of XElement) = XElement.Load(Server.DataFile("catalogue.xml")).Elements(ns + "Item")
         Dim index As String = Field(query, "SearchIndex")
         Dim found As IEnumerable(Of XElement)
         Select Case operation
@@ -63,9 +63,5 @@ Public Module Amazon
         Dim value As String = ""
         fields.TryGetValue(name, value)
         Return If(value, "")
-    End Function
-
-    Public Function DataFile(ByVal name As String) As String
-        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
     End Function
 End Module

@@ -49,7 +49,7 @@ Public Module Bing
 
     ''' <summary>The word list: each line's words by their language.</summary>
     Private Function Words() As List(Of Dictionary(Of String, String))
-        Dim lines As String() = File.ReadAllLines(Amazon.DataFile("words.txt")).Where(Function(l) Not l.StartsWith("#")).ToArray()
+        Dim lines As String() = File.ReadAllLines(Server.DataFile("words.txt")).Where(Function(l) Not l.StartsWith("#")).ToArray()
         Dim languages As String() = lines(0).Split(ControlChars.Tab)
         Return lines.Skip(1).Select(Function(l) l.Split(ControlChars.Tab).Select(Function(w, i) New With {.w = w, .i = i}).ToDictionary(Function(x) languages(x.i), Function(x) x.w)).ToList()
     End Function

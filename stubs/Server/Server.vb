@@ -46,6 +46,11 @@ Public Class Server
         End Using
     End Sub
 
+    ''' <summary>A data file of the server's, beside it.</summary>
+    Public Shared Function DataFile(ByVal name As String) As String
+        Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name)
+    End Function
+
     Private Function Answer(ByVal request As Request) As Reply
         Dim path As String = request.Url.AbsolutePath
         If path.StartsWith("/repo/") Then
