@@ -10,6 +10,7 @@ Public Module Bing
     Private ReadOnly tokens As New HashSet(Of String)
     Private ReadOnly serialization As XNamespace = "http://schemas.microsoft.com/2003/10/Serialization/"
     Private ReadOnly service As XNamespace = "http://schemas.datacontract.org/2004/07/Microsoft.MT.Web.Service.V2"
+    Private ReadOnly list As List(Of Dictionary(Of String, String)) = Words()
 
     Public Function Token(ByVal request As Request) As Reply
         Dim form As Dictionary(Of String, String) = Request.Fields(request.Body)
@@ -47,7 +48,7 @@ Public Module Bing
         Return New Reply("200 OK", "application/xml", reply.ToString())
     End Function
 
-    ''' <summary>The word list: each line's words by their language.</summary>
+    ''' <summary>The word list, read once: each line's words by their language.</summary>
     Private Function Words() As List(Of Dictionary(Of String, String))
         Dim lines As String() = File.ReadAllLines(Server.DataFile("words.txt")).Where(Function(l) Not l.StartsWith("#")).ToArray()
         Dim languages As String() = lines(0).Split(ControlChars.Tab)
@@ -56,7 +57,6 @@ Public Module Bing
 
     Private Function Translate(ByVal text As String, ByVal fromLanguage As String, ByVal toLanguage As String) As String
         If fromLanguage = "" Then fromLanguage = Detect(text)
-        Dim list As List(Of Dictionary(Of String, String)) = Words()
         Return String.Join(" ", text.Split(" "c).Select(Function(word)
                                                             Dim line As Dictionary(Of String, String) = list.FirstOrDefault(Function(l) l.ContainsKey(fromLanguage) AndAlso l.ContainsKey(toLanguage) AndAlso String.Equals(l(fromLanguage), word, StringComparison.OrdinalIgnoreCase))
                                                             Return If(line Is Nothing, word, line(toLanguage))
@@ -64,7 +64,6 @@ Public Module Bing
     End Function
 
     Private Function Detect(ByVal text As String) As String
-        Dim list As List(Of Dictionary(Of String, String)) = Words()
         Dim textWords As String() = text.ToLower().Split(" "c)
         Return list(0).Keys.OrderByDescending(Function(language) textWords.Count(Function(w) list.Any(Function(l) l(language).ToLower() = w))).First()
     End Function
