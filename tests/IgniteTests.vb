@@ -22,6 +22,13 @@ Public Class IgniteTests
     End Sub
 
     <Fact>
+    Public Sub UnregisteredTheHostListsNoCategoryAndFindsNoFunction()
+        ' The listing first: were the add-in still registered, Ignite_About would wait for a click.
+        Assert.DoesNotContain("Excel Ignite", Cell("--unregister"))
+        Assert.Equal("#NAME?", Cell("--unregister", "Ignite_About"))
+    End Sub
+
+    <Fact>
     Public Sub JsonGetAppendsInputsAndSendsConfigHeader()
         Assert.Equal("v=1&city=New%20York", Cell("Ignite", "web", "Json", "query", "New York"))
         Assert.Equal("v=1&city=Rome", Cell("Ignite", "web", "Json", "query"))

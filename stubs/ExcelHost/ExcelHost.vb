@@ -5,6 +5,8 @@
 '   ExcelHost                                  lists the categories, functions and parameters
 '   ExcelHost [--wizard] Function [arg ...]    prints the value of =Function(arg, ...); --wizard
 '                                              calls it as if the Insert Function wizard were open
+'   ExcelHost --unregister [...]               unregisters the add-in again after registering it,
+'                                              as regasm /u would, then goes on as above
 Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports AddinExpress.MSO
@@ -14,16 +16,22 @@ Public Class ExcelHost
 
     Private ReadOnly modules As New List(Of ADXXLLModule)
 
-    Public Sub New(ByVal addin As Assembly)
-        For Each t As Type In addin.GetExportedTypes()
-            For Each m As MethodInfo In t.GetMethods(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
-                If m.IsDefined(GetType(ComRegisterFunctionAttribute), False) Then m.Invoke(Nothing, New Object() {t})
-            Next
-        Next
+    Public Sub New(ByVal addin As Assembly, Optional ByVal unregister As Boolean = False)
+        CallComFunctions(addin, GetType(ComRegisterFunctionAttribute))
+        If unregister Then CallComFunctions(addin, GetType(ComUnregisterFunctionAttribute))
         For Each t As Type In ADXXLLModule.RegisteredTypes
             Dim m As ADXXLLModule = CType(Activator.CreateInstance(t), ADXXLLModule)
             m.HostApplication = Me
             modules.Add(m)
+        Next
+    End Sub
+
+    ''' <summary>Calls each of the add-in's static methods that carry the attribute, as regasm does.</summary>
+    Private Shared Sub CallComFunctions(ByVal addin As Assembly, ByVal attribute As Type)
+        For Each t As Type In addin.GetExportedTypes()
+            For Each m As MethodInfo In t.GetMethods(BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
+                If m.IsDefined(attribute, False) Then m.Invoke(Nothing, New Object() {t})
+            Next
         Next
     End Sub
 
@@ -58,7 +66,9 @@ Public Class ExcelHost
 
     <STAThread>
     Public Shared Sub Main(ByVal args As String())
-        Dim host As New ExcelHost(Assembly.Load("ExcelIgnite"))
+        Dim unregister As Boolean = args.Length > 0 AndAlso args(0) = "--unregister"
+        If unregister Then args = args.Skip(1).ToArray()
+        Dim host As New ExcelHost(Assembly.Load("ExcelIgnite"), unregister)
         Dim wizard As Boolean = args.Length > 0 AndAlso args(0) = "--wizard"
         If wizard Then args = args.Skip(1).ToArray()
         If args.Length > 0 Then
