@@ -6,6 +6,14 @@ Public Class AmazonTests
     <Fact>
     Public Sub ItemSearchFindsTheItemsWithAllTheKeywords()
         Assert.Equal("Harry Potter and the Sorcerer's Stone,Harry Potter and the Chamber of Secrets", Cell("Ignite", "amazon", "ItemSearch", "Title", "harry potter", "Books"))
+        ' Under a culture with another calendar the request's timestamp is still Gregorian.
+        Dim culture As String = Environment.GetEnvironmentVariable("LC_ALL")
+        Environment.SetEnvironmentVariable("LC_ALL", "th_TH.UTF-8")
+        Try
+            Assert.Equal("Harry Potter and the Sorcerer's Stone,Harry Potter and the Chamber of Secrets", Cell("Ignite", "amazon", "ItemSearch", "Title", "harry potter", "Books"))
+        Finally
+            Environment.SetEnvironmentVariable("LC_ALL", culture)
+        End Try
     End Sub
 
     <Fact>

@@ -86,8 +86,9 @@ Friend Class SignedRequestHelper
     ''' </summary>
     Private Function GetTimestamp() As String
         Dim now = DateTime.UtcNow
-        ' UTC to whole seconds; 'T' and 'Z' are copied literally by the format pattern.
-        Return now.ToString("yyyy-MM-ddTHH:mm:ssZ")
+        ' UTC to whole seconds; 'T' and 'Z' are copied literally by the format pattern. The invariant
+        ' culture keeps the Gregorian year and ':' whatever the user's culture.
+        Return now.ToString("yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
@@ -95,7 +96,7 @@ Friend Class SignedRequestHelper
     ''' </summary>
     Private Function PercentEncodeRfc3986(str As String) As String
         str = Uri.EscapeDataString(str)
-        str.Replace("'", "%27").Replace("(", "%28").Replace(")", "%29").Replace("*", "%2A").Replace("!", "%21").Replace("%7e", "~")
+        str = str.Replace("'", "%27").Replace("(", "%28").Replace(")", "%29").Replace("*", "%2A").Replace("!", "%21").Replace("%7e", "~")
 
         ' Hex letters in escapes are uppercased, e.g. %2f becomes %2F. Only escapes whose first
         ' hex digit is a digit and second a letter are changed.

@@ -1,6 +1,6 @@
 ' Stand-in for Amazon's Product Advertising API (version 2009-03-31), which is retired: GET /onca/xml,
 ' reached through http_proxy on any of its hosts. It checks the request's signature as the API
-' does, against the secrets in keys.txt, then runs ItemSearch or ItemLookup over catalogue.xml.
+' does, against the secrets in keys.txt, and its timestamp, then runs ItemSearch or ItemLookup over catalogue.xml.
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
@@ -23,6 +23,11 @@ Public Module Amazon
         Dim signature As String = Convert.ToBase64String(New HMACSHA256(Encoding.UTF8.GetBytes(secret)).ComputeHash(Encoding.UTF8.GetBytes(signed)))
         If signature <> Field(query, "Signature") Then
             Return Fault(operation, "SignatureDoesNotMatch", "The request signature we calculated does not match the signature you provided. Check your AWS Secret Access Key and signing method.")
+        End If
+        ' The timestamp must be an ISO 8601 time in UTC, within 15 minutes of the server's clock.
+        Dim stamp As Date
+        If Not Date.TryParseExact(Field(query, "Timestamp"), "yyyy-MM-dd'T'HH:mm:ss'Z'", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal Or Globalization.DateTimeStyles.AdjustToUniversal, stamp) OrElse Math.Abs((Date.UtcNow - stamp).TotalMinutes) > 15 Then
+            Return Fault(operation, "RequestExpired", "The request's Timestamp " & Field(query, "Timestamp") & " is not a UTC time within 15 minutes of now.")
         End If
 
         Dim catalogue As IEnumerable(Of XElement) = XElement.Load(Server.DataFile("catalogue.xml")).Elements(ns + "Item")
