@@ -376,10 +376,10 @@ Module Excel_Ignite
 
     Function parseOutput(ByRef myIgniteFunc As igniteFunc, ByVal output As String, ByRef path As String) As Boolean
         parseOutput = False
-        ' "ALL" gives an empty path for plain JSON, which returns the raw reply. Every other
-        ' format gets "/", which returns the whole text or the whole XML document.
+        ' "ALL" gives an empty path for plain JSON and JSON_ARRAY, in any case, which returns the raw
+        ' reply. Every other format gets "/", which returns the whole text or the whole XML document.
         If output = "ALL" Then
-            If myIgniteFunc.format = "JSON" And myIgniteFunc.jsonRootForXML = "" Then
+            If (myIgniteFunc.format.ToUpper = "JSON" Or myIgniteFunc.format.ToUpper = "JSON_ARRAY") And myIgniteFunc.jsonRootForXML.Trim = "" Then
                 path = ""
             Else
                 path = "/"

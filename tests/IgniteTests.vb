@@ -46,6 +46,7 @@ Public Class IgniteTests
         Assert.Equal("v=1&a=x", Cell("Ignite", "web", "Array", "query", "0", "x"))
         Assert.Equal("second", Cell("Ignite", "web", "Array", "query", "1", "x"))
         Assert.Equal("ERROR - Server returns 2 data point", Cell("Ignite", "web", "Array", "query", "2", "x"))
+        Assert.StartsWith("[{""method"":""GET"",""query"":""v=1&a=x""", Cell("Ignite", "web", "Array", "ALL", "0", "x"))
     End Sub
 
     <Fact>
