@@ -39,9 +39,9 @@ Module Excel_Ignite
             ' download result is not inspected.
             If Not File.Exists(source) Then getSourceFromRepo(src)
             If Not File.Exists(source) Then Return "Source file for " & src & " cannot be found local or online."
-            Dim reader As New StreamReader(source)
-            myIgnite = CType(ser.Deserialize(reader), ignite)
-            reader.Close()
+            Using reader As New StreamReader(source)
+                myIgnite = CType(ser.Deserialize(reader), ignite)
+            End Using
             ser = Nothing
             For Each func As igniteFunc In myIgnite.func
                 ' Function names match ignoring case and surrounding spaces, and the first match
@@ -172,14 +172,14 @@ Module Excel_Ignite
             Dim res As String
             res = ""
             ' "/" is the path "ALL" produces for TXT and returns the whole reply. For example,
-            ' "a=1&b=2" split on "&" and "=" gives "2" for path "b". A missing key returns "", and
-            ' the last matching key wins.
+            ' "a=1&b=2" split on "&" and "=" gives "2" for path "b". A missing key, or one with no
+            ' value, returns "", and the last matching key wins.
             If path = "/" Then Return s
             parts = s.Split(fieldDelimiter)
             For Each t As String In parts
                 t_res = t.Split(valueDelimiter)
                 If path = t_res(0) Then
-                    res = t_res(1)
+                    res = If(t_res.Length > 1, t_res(1), "")
                 End If
             Next
             Return res
@@ -216,11 +216,12 @@ Module Excel_Ignite
             If Trim(myIgniteFunc.name) = "" Or Trim(output) = "" Or inputs Is Nothing OrElse inputs.Length = 0 Then Return "Wrong inputs or output specified"
             If Not parseOutput(myIgniteFunc, output, path) Then
                 Return "Configuration error, path not found for the output -" & output
-            Else
+            ElseIf myIgniteFunc.status IsNot Nothing Then
                 OK_path = myIgniteFunc.status.OK_path
                 ERROR_path = myIgniteFunc.status.ERROR_path
             End If
         Catch ex As Exception
+            Return "Configuration error, path not found for the output"
         End Try
         Try
             If myIgniteFunc.format.ToUpper = "JSON_ARRAY" Then
@@ -386,6 +387,8 @@ Module Excel_Ignite
             End If
             parseOutput = True
         End If
+        ' A function without an outputs element has only "ALL".
+        If myIgniteFunc.outputs Is Nothing Then Return parseOutput
         ' Output names are compared case-sensitively, and a later match overrides an earlier one.
         ' A matching output with an empty path keeps the path already set.
         For Each myIgniteFuncOutput In myIgniteFunc.outputs
