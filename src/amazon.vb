@@ -171,12 +171,12 @@ Module amazon
             ' Sign returns the full URL, which XmlTextReader fetches and parses as the response.
             Dim r1 As String = helper.Sign(request)
             XmlDoc = New XmlDocument()
-            Dim reader As XmlTextReader = New XmlTextReader(r1)
-            reader.WhitespaceHandling = WhitespaceHandling.None
-            ' A response that contains a DTD throws instead of being processed.
-            reader.DtdProcessing = DtdProcessing.Prohibit
-            XmlDoc.Load(reader)
-            reader.Close()
+            Using reader As XmlTextReader = New XmlTextReader(r1)
+                reader.WhitespaceHandling = WhitespaceHandling.None
+                ' A response that contains a DTD throws instead of being processed.
+                reader.DtdProcessing = DtdProcessing.Prohibit
+                XmlDoc.Load(reader)
+            End Using
             XmlDoc = stripDocumentNamespace(XmlDoc)
 
             Return retrieveDataFromXML(XmlDoc, "", "", path)
@@ -207,11 +207,11 @@ Module amazon
             If Not index.ToUpper = "ALL" Then request("Sort") = "salesrank"
             Dim r1 As String = helper.Sign(request)
             Dim XmlDoc As XmlDocument = New XmlDocument()
-            Dim reader As XmlTextReader = New XmlTextReader(r1)
-            reader.WhitespaceHandling = WhitespaceHandling.None
-            reader.DtdProcessing = DtdProcessing.Prohibit
-            XmlDoc.Load(reader)
-            reader.Close()
+            Using reader As XmlTextReader = New XmlTextReader(r1)
+                reader.WhitespaceHandling = WhitespaceHandling.None
+                reader.DtdProcessing = DtdProcessing.Prohibit
+                XmlDoc.Load(reader)
+            End Using
             XmlDoc = stripDocumentNamespace(XmlDoc)
             Return retrieveDataFromXML(XmlDoc, "", "", path)
 

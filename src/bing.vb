@@ -114,6 +114,7 @@ Module bing
             ' The token response is JSON. Only access_token is used, sent as a Bearer header to
             ' each call.
             Dim token As BingAdmAccessToken = CType(serializer.ReadObject(webResponse.GetResponseStream), BingAdmAccessToken)
+            webResponse.Close()
 
             Dim headerText As String = "Bearer " + token.access_token
 
@@ -161,7 +162,9 @@ Module bing
             Dim translatedStream As New StreamReader(stream, encode)
 
             Dim result As New XmlDocument()
-            result.LoadXml(translatedStream.ReadToEnd())
+            Using translatedStream
+                result.LoadXml(translatedStream.ReadToEnd())
+            End Using
 
             ' InnerText gives the text content of the returned XML document.
             Return result.InnerText
@@ -203,8 +206,9 @@ Module bing
             request.ContentLength = data.Length
 
             ' Write the data contained in body to the stream contained in the HTTP request.
-            Dim requestStream As System.IO.Stream = request.GetRequestStream()
-            requestStream.Write(data, 0, data.Length)
+            Using requestStream As System.IO.Stream = request.GetRequestStream()
+                requestStream.Write(data, 0, data.Length)
+            End Using
 
             ' The response object will contain the translation of the text, fromLang and tolang.language values.
             Dim response As WebResponse = Nothing
@@ -215,7 +219,9 @@ Module bing
             Dim translatedStream As New StreamReader(stream, encode)
 
             Dim result As New XmlDocument
-            result.LoadXml(translatedStream.ReadToEnd())
+            Using translatedStream
+                result.LoadXml(translatedStream.ReadToEnd())
+            End Using
 
             Return result.InnerText
 
@@ -241,7 +247,9 @@ Module bing
             Dim translatedStream As New StreamReader(stream, encode)
 
             Dim result As New XmlDocument()
-            result.LoadXml(translatedStream.ReadToEnd())
+            Using translatedStream
+                result.LoadXml(translatedStream.ReadToEnd())
+            End Using
 
             Return result.InnerText
 
