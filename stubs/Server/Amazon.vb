@@ -1,6 +1,7 @@
 ' Stand-in for Amazon's Product Advertising API (version 2009-03-31), which is retired: GET /onca/xml,
 ' reached through http_proxy on any of its hosts. It checks the request's signature as the API
-' does, against the secrets in keys.txt, and its timestamp, then runs ItemSearch or ItemLookup over catalogue.xml.
+' does, against the secrets in keys.txt, and its timestamp, then runs ItemSearch or ItemLookup
+' over catalogue.xml.
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
