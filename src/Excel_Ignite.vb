@@ -67,7 +67,6 @@ Module Excel_Ignite
             Dim node As XmlNode
             Dim nodeList As XmlNodeList
             Dim ns As XmlNamespaceManager
-            Dim nt As NameTable
             Dim result As String
             ' The status check runs only when both paths are configured. A missing OK node means
             ' the reply is reported as an API error, with the error node's text if there is one.
@@ -83,8 +82,7 @@ Module Excel_Ignite
                 End If
             End If
             result = ""
-            nt = doc.NameTable
-            ns = New XmlNamespaceManager(nt)
+            ns = New XmlNamespaceManager(doc.NameTable)
             ' Registers each "xmlns:prefix" on the root element so the configured path can use
             ' those prefixes. A default namespace declared without a prefix is not registered.
             For Each attr As XmlAttribute In doc.DocumentElement.Attributes
@@ -195,7 +193,7 @@ Module Excel_Ignite
         If process.ToUpper.Contains("REPLACE") Then
             If Not Uri.EscapeUriString(paramValue) = "" Then target = target.Replace("{" & paramName & "}", paramValue)
         Else
-            If Not Uri.EscapeUriString(paramValue) = "" Then target = target & "&" & paramName & "" & "=" & Uri.EscapeDataString(paramValue)
+            If Not Uri.EscapeUriString(paramValue) = "" Then target = target & "&" & paramName & "=" & Uri.EscapeDataString(paramValue)
         End If
         ' Drops a leading "&" so the first pair added to empty post data reads "a=1", not "&a=1".
         If Left(target, 1) = "&" Then target = Mid(target, 2)
@@ -233,11 +231,11 @@ Module Excel_Ignite
             End If
             tUri = myIgniteFunc.endpoint
             postData = myIgniteFunc.postData
-            Dim IGWebCient As New WebClient
-            IGWebCient.Proxy = WebRequest.DefaultWebProxy
+            Dim IGWebClient As New WebClient
+            IGWebClient.Proxy = WebRequest.DefaultWebProxy
             ' Only this exact string turns on the Windows credentials of the current user.
             If myIgniteFunc.windowsAuth = "UseDefaultCredentials" Then
-                IGWebCient.UseDefaultCredentials = True
+                IGWebClient.UseDefaultCredentials = True
             End If
             For Each inputConfig In myIgniteFunc.inputs
                 ' CONFIG inputs always send their configured value. INPUT<n> inputs take the
@@ -245,7 +243,7 @@ Module Excel_Ignite
                 If Left(inputConfig.type, 6).ToUpper = "CONFIG" Then
                     Select Case inputConfig.method.ToUpper
                         Case "HTTP_HEADER"
-                            IGWebCient.Headers(inputConfig.name) = inputConfig.value
+                            IGWebClient.Headers(inputConfig.name) = inputConfig.value
                         Case "GET"
                             tUri = runFunc_add_get_post(tUri, inputConfig.process.ToUpper, inputConfig.name, inputConfig.value)
                         Case "POST"
@@ -262,7 +260,7 @@ Module Excel_Ignite
                     End If
                     Select Case inputConfig.method.ToUpper
                         Case "HTTP_HEADER"
-                            IGWebCient.Headers(inputConfig.name) = inputValue
+                            IGWebClient.Headers(inputConfig.name) = inputValue
                         Case "GET"
                             tUri = runFunc_add_get_post(tUri, inputConfig.process.ToUpper, inputConfig.name, inputValue)
                         Case "POST"
@@ -271,7 +269,7 @@ Module Excel_Ignite
                 End If
             Next
             ' UTF-8 is used both to decode replies and to encode uploaded post data.
-            IGWebCient.Encoding = Encoding.UTF8
+            IGWebClient.Encoding = Encoding.UTF8
             '************************ XML *************************
             If myIgniteFunc.format.ToUpper = "XML" Then
                 Try
@@ -280,9 +278,9 @@ Module Excel_Ignite
                     doc.XmlResolver = Nothing
                     Dim retString As String = ""
                     If myIgniteFunc.method.ToUpper = "GET" Then
-                        retString = IGWebCient.DownloadString(tUri)
+                        retString = IGWebClient.DownloadString(tUri)
                     Else
-                        retString = IGWebCient.UploadString(tUri, postData)
+                        retString = IGWebClient.UploadString(tUri, postData)
                     End If
                     doc.LoadXml(retString)
                     Return retrieveDataFromXML(doc, OK_path, ERROR_path, path)
@@ -295,9 +293,9 @@ Module Excel_Ignite
                 Try
                     Dim res2 As String = ""
                     If myIgniteFunc.method.ToUpper = "GET" Then
-                        res2 = IGWebCient.DownloadString(tUri)
+                        res2 = IGWebClient.DownloadString(tUri)
                     Else
-                        res2 = IGWebCient.UploadString(tUri, postData)
+                        res2 = IGWebClient.UploadString(tUri, postData)
                     End If
                     Dim doc As XmlDocument
                     doc = JsonConvert.DeserializeXmlNode(res2, myIgniteFunc.jsonRootForXML.Trim)
@@ -311,9 +309,9 @@ Module Excel_Ignite
                 Try
                     Dim res2 As String = ""
                     If myIgniteFunc.method.ToUpper = "GET" Then
-                        res2 = IGWebCient.DownloadString(tUri)
+                        res2 = IGWebClient.DownloadString(tUri)
                     Else
-                        res2 = IGWebCient.UploadString(tUri, postData)
+                        res2 = IGWebClient.UploadString(tUri, postData)
                     End If
                     Return retrieveDataFromJSONString(res2, path)
                 Catch ex As Exception
@@ -326,9 +324,9 @@ Module Excel_Ignite
                 Try
                     Dim res2 As String = ""
                     If myIgniteFunc.method.ToUpper = "GET" Then
-                        res2 = IGWebCient.DownloadString(tUri)
+                        res2 = IGWebClient.DownloadString(tUri)
                     Else
-                        res2 = IGWebCient.UploadString(tUri, postData)
+                        res2 = IGWebClient.UploadString(tUri, postData)
                     End If
                     Return retrieveDataFromJSONArray(res2, path, arrayIndex)
                 Catch ex As Exception
@@ -341,9 +339,9 @@ Module Excel_Ignite
                 Try
                     Dim res2 As String = ""
                     If myIgniteFunc.method.ToUpper = "GET" Then
-                        res2 = IGWebCient.DownloadString(tUri)
+                        res2 = IGWebClient.DownloadString(tUri)
                     Else
-                        res2 = IGWebCient.UploadString(tUri, postData)
+                        res2 = IGWebClient.UploadString(tUri, postData)
                     End If
                     Return retrieveDataFromTXTString(res2, path, myIgniteFunc.fieldDelimiter, myIgniteFunc.valueDelimiter)
                 Catch ex As Exception
