@@ -235,14 +235,14 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
         input(4) = Input5
         Dim igniter As New ignite
         Dim igniterFunc As New igniteFunc
-        Dim inFunc As Boolean = _Module.IsInFunctionWizard
+        Dim inWizard As Boolean = _Module.IsInFunctionWizard
         Dim configFile As String = target & "configs\" + Source + ".xml"
         ' Source comes straight from the cell, so the file name is rejected unless it lands inside
         ' the configs folder.
         If Not IsInsideFolder(target & "configs", configFile) Then
           Return "Invalid source: " & Source
         End If
-        Dim message As String = loadSource(configFile, Function_Name, igniterFunc, igniter, inFunc, Source)
+        Dim message As String = loadSource(configFile, Function_Name, igniterFunc, igniter, inWizard, Source)
 
         ' A non-empty message from loading the config becomes the cell value.
         If message <> "" Then
@@ -251,7 +251,7 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
 
         ' While the Function Wizard is open, the function returns after the config is loaded and
         ' before any request is run.
-        If inFunc Then
+        If inWizard Then
           Return ""
         End If
 
