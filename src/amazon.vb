@@ -67,35 +67,35 @@ Module amazon
                         Dim inputPosition As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         ' A missing or empty argument falls back to the entry's own value.
                         If inputs.Length > inputPosition AndAlso Not inputs(inputPosition) = "" Then
-                            keyword = (inputs(inputPosition))
+                            keyword = inputs(inputPosition)
                         Else
                             keyword = functionInput.value
                         End If
                     ElseIf functionInput.name.ToUpper = "INDEX" Then
                         Dim inputPosition As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         If inputs.Length > inputPosition AndAlso Not inputs(inputPosition) = "" Then
-                            index = (inputs(inputPosition))
+                            index = inputs(inputPosition)
                         Else
                             index = functionInput.value
                         End If
                     ElseIf functionInput.name.ToUpper = "COUNTRY" Then
                         Dim inputPosition As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         If inputs.Length > inputPosition AndAlso Not inputs(inputPosition) = "" Then
-                            country = (inputs(inputPosition))
+                            country = inputs(inputPosition)
                         Else
                             country = functionInput.value
                         End If
                     ElseIf functionInput.name.ToUpper = "ITEMID" Then
                         Dim inputPosition As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         If inputs.Length > inputPosition AndAlso Not inputs(inputPosition) = "" Then
-                            itemid = (inputs(inputPosition))
+                            itemid = inputs(inputPosition)
                         Else
                             itemid = functionInput.value
                         End If
                     ElseIf functionInput.name.ToUpper = "IDTYPE" Then
                         Dim inputPosition As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         If inputs.Length > inputPosition AndAlso Not inputs(inputPosition) = "" Then
-                            idtype = (inputs(inputPosition))
+                            idtype = inputs(inputPosition)
                         Else
                             idtype = functionInput.value
                         End If
@@ -169,9 +169,9 @@ Module amazon
             ' Sort is sent only for a specific index; with All it is left out.
             If Not index.ToUpper = "ALL" Then request("Sort") = "salesrank"
             ' Sign returns the full URL, which XmlTextReader fetches and parses as the response.
-            Dim r1 As String = helper.Sign(request)
+            Dim signedUrl As String = helper.Sign(request)
             XmlDoc = New XmlDocument()
-            Using reader As XmlTextReader = New XmlTextReader(r1)
+            Using reader As XmlTextReader = New XmlTextReader(signedUrl)
                 reader.WhitespaceHandling = WhitespaceHandling.None
                 ' A response that contains a DTD throws instead of being processed.
                 reader.DtdProcessing = DtdProcessing.Prohibit
@@ -205,9 +205,9 @@ Module amazon
             request("AssociateTag") = amzassotag
             request("ItemPage") = 1
             If Not index.ToUpper = "ALL" Then request("Sort") = "salesrank"
-            Dim r1 As String = helper.Sign(request)
+            Dim signedUrl As String = helper.Sign(request)
             Dim XmlDoc As XmlDocument = New XmlDocument()
-            Using reader As XmlTextReader = New XmlTextReader(r1)
+            Using reader As XmlTextReader = New XmlTextReader(signedUrl)
                 reader.WhitespaceHandling = WhitespaceHandling.None
                 reader.DtdProcessing = DtdProcessing.Prohibit
                 XmlDoc.Load(reader)
