@@ -9,8 +9,8 @@ Module bing
     ''' <summary>
     ''' These are the credentials used when no CLIENTID or CLIENTSECRET config input overrides them.
     ''' </summary>
-    Private Const cID As String = "YOUR_CLIENT_ID"
-    Private Const cSecret As String = "YOUR_CLIENT_SECRET" 'Application Service Principal Secret Key
+    Private Const clientID As String = "YOUR_CLIENT_ID"
+    Private Const clientSecret As String = "YOUR_CLIENT_SECRET" 'Application Service Principal Secret Key
 
 
 
@@ -23,19 +23,19 @@ Module bing
 
         Dim bingID As String
         Dim bingSecret As String
-        Dim mapath As String 'the part between the { } for output
+        Dim outputPath As String 'the output's path, which parseOutput fills
 
         Try
 
 
-            mapath = ""
+            outputPath = ""
             'Extract the Output Path
-            bingID = cID
-            bingSecret = cSecret
+            bingID = clientID
+            bingSecret = clientSecret
 
             Try
                 ' A false result reports the output name. An exception gives the shorter message.
-                If parseOutput(myIgniteFunc, output, mapath) = False Then Return "Configuration error, path not found for the output -" & output
+                If parseOutput(myIgniteFunc, output, outputPath) = False Then Return "Configuration error, path not found for the output -" & output
             Catch ex As Exception
                 Return "Configuration error, path not found for the output"
             End Try
@@ -45,46 +45,46 @@ Module bing
             Dim toLang As String = ""
             Dim textToTranslate As String = ""
 
-            For Each ii As igniteFuncInput In myIgniteFunc.inputs
+            For Each functionInput As igniteFuncInput In myIgniteFunc.inputs
 
-                If ii.type.ToUpper = "CONFIG" Then
+                If functionInput.type.ToUpper = "CONFIG" Then
                     ' Config entries replace the built-in credentials only when they are
                     ' non-blank, so an empty cell keeps the defaults.
-                    If ii.name.ToUpper = "CLIENTID" And ii.value.Trim <> "" Then
-                        bingID = ii.value
-                    ElseIf ii.name.ToUpper = "CLIENTSECRET" And ii.value.Trim <> "" Then
-                        bingSecret = ii.value
+                    If functionInput.name.ToUpper = "CLIENTID" And functionInput.value.Trim <> "" Then
+                        bingID = functionInput.value
+                    ElseIf functionInput.name.ToUpper = "CLIENTSECRET" And functionInput.value.Trim <> "" Then
+                        bingSecret = functionInput.value
                     End If
 
-                ElseIf Left(ii.type, 5).ToUpper = "INPUT" Then
+                ElseIf Left(functionInput.type, 5).ToUpper = "INPUT" Then
 
-                    If ii.name.ToUpper = "FROM" Then
+                    If functionInput.name.ToUpper = "FROM" Then
                         ' The slot number comes from the type suffix: "INPUT2" gives Mid "2", so
                         ' index 1. A non-numeric suffix throws, and the outer handler returns that
                         ' message as the result.
-                        Dim i As Integer = Convert.ToInt16(Mid(ii.type, 6)) - 1
+                        Dim i As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         ' A cell value wins over the configured default only when that slot was
                         ' passed and is non-empty. Otherwise the input's own value is used.
                         If inputs.Length > i AndAlso inputs(i) <> "" Then
                             fromLang = inputs(i)
                         Else
-                            fromLang = ii.value
+                            fromLang = functionInput.value
                         End If
 
-                    ElseIf ii.name.ToUpper = "TO" Then
-                        Dim i As Integer = Convert.ToInt16(Mid(ii.type, 6)) - 1
+                    ElseIf functionInput.name.ToUpper = "TO" Then
+                        Dim i As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         If inputs.Length > i AndAlso inputs(i) <> "" Then
                             toLang = inputs(i)
                         Else
-                            toLang = ii.value
+                            toLang = functionInput.value
                         End If
 
-                    ElseIf ii.name.ToUpper = "TEXT" Then
-                        Dim i As Integer = Convert.ToInt16(Mid(ii.type, 6)) - 1
+                    ElseIf functionInput.name.ToUpper = "TEXT" Then
+                        Dim i As Integer = Convert.ToInt16(Mid(functionInput.type, 6)) - 1
                         If inputs.Length > i AndAlso inputs(i) <> "" Then
                             textToTranslate = inputs(i)
                         Else
-                            textToTranslate = ii.value
+                            textToTranslate = functionInput.value
                         End If
 
                     End If
@@ -109,7 +109,7 @@ Module bing
             End Using
             Dim webResponse As WebResponse = webRequest.GetResponse()
 
-            Dim serializer As DataContractJsonSerializer = New DataContractJsonSerializer(New BingAdmAccessToken().GetType())
+            Dim serializer As DataContractJsonSerializer = New DataContractJsonSerializer(GetType(BingAdmAccessToken))
 
             ' The token response is JSON. Only access_token is used, sent as a Bearer header to
             ' each call.
@@ -154,12 +154,8 @@ Module bing
                                               System.Uri.EscapeDataString(fromLang), System.Uri.EscapeDataString(tolang))
             Dim translationWebRequest As WebRequest = WebRequest.Create(url)
             translationWebRequest.Headers.Add("Authorization", headervalue)
-            Dim response As WebResponse = Nothing
-
-            response = translationWebRequest.GetResponse()
-            Dim stream As Stream = response.GetResponseStream()
-            Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
-            Dim translatedStream As New StreamReader(stream, encode)
+            Dim response As WebResponse = translationWebRequest.GetResponse()
+            Dim translatedStream As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
 
             Dim result As New XmlDocument()
             Using translatedStream
@@ -211,12 +207,9 @@ Module bing
             End Using
 
             ' The response object will contain the translation of the text, fromLang and tolang.language values.
-            Dim response As WebResponse = Nothing
-            response = request.GetResponse()
+            Dim response As WebResponse = request.GetResponse()
 
-            Dim stream As Stream = response.GetResponseStream()
-            Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
-            Dim translatedStream As New StreamReader(stream, encode)
+            Dim translatedStream As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
 
             Dim result As New XmlDocument
             Using translatedStream
@@ -239,12 +232,8 @@ Module bing
             Dim url As String = String.Format(My.Settings.translatorURI & "Detect?text={0}", System.Uri.EscapeDataString(text))
             Dim translationWebRequest As WebRequest = WebRequest.Create(url)
             translationWebRequest.Headers.Add("Authorization", headervalue)
-            Dim response As WebResponse = Nothing
-
-            response = translationWebRequest.GetResponse()
-            Dim stream As Stream = response.GetResponseStream()
-            Dim encode As Encoding = System.Text.Encoding.GetEncoding("utf-8")
-            Dim translatedStream As New StreamReader(stream, encode)
+            Dim response As WebResponse = translationWebRequest.GetResponse()
+            Dim translatedStream As New StreamReader(response.GetResponseStream(), Encoding.UTF8)
 
             Dim result As New XmlDocument()
             Using translatedStream
