@@ -17,8 +17,7 @@ Module Excel_Ignite
     ''' </summary>
     Function getSourceFromRepo(ByVal source)
         Try
-            Dim s As String = System.AppDomain.CurrentDomain.BaseDirectory
-            Dim fileName = s & "configs\" & source & ".xml"
+            Dim fileName = System.AppDomain.CurrentDomain.BaseDirectory & "configs\" & source & ".xml"
             If File.Exists(fileName) Then
                 If MsgBox("source file for " & source & " already exists, do you want to overwrite it?", vbYesNo) = vbYes Then
                     My.Computer.Network.DownloadFile(My.Settings.repo & source.ToLower, fileName, "", "", False, 100000, True)

@@ -225,7 +225,7 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
       Try
 
 
-        Dim target As String = System.AppDomain.CurrentDomain.BaseDirectory
+        Dim baseDir As String = System.AppDomain.CurrentDomain.BaseDirectory
         ' The array has five slots, 0 to 4, for Input1 to Input5 in order.
         Dim input(4) As String
         input(0) = Input1
@@ -236,10 +236,10 @@ Public Shared Sub RegisterXLL(ByVal t As Type)
         Dim igniter As New ignite
         Dim igniterFunc As New igniteFunc
         Dim inWizard As Boolean = _Module.IsInFunctionWizard
-        Dim configFile As String = target & "configs\" + Source + ".xml"
+        Dim configFile As String = baseDir & "configs\" + Source + ".xml"
         ' Source comes straight from the cell, so the file name is rejected unless it lands inside
         ' the configs folder.
-        If Not IsInsideFolder(target & "configs", configFile) Then
+        If Not IsInsideFolder(baseDir & "configs", configFile) Then
           Return "Invalid source: " & Source
         End If
         Dim message As String = loadSource(configFile, Function_Name, igniterFunc, igniter, inWizard, Source)
